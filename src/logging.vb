@@ -46,6 +46,7 @@ Public Class logging
             If Not MyPriceDataDirectory.Exists Then
                 ' A failed create is swallowed, so Exists stays False below and no file is opened.
                 MyPriceDataDirectory.Create()
+                MyPriceDataDirectory.Refresh()
             End If
         Catch
             ' if failure occurs, the folder will not exist and all will fail
