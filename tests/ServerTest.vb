@@ -6,9 +6,9 @@ Imports System.Windows.Forms
 Imports TorneTor.RalsaLor
 
 ''' <summary>
-''' Each test starts with no connection, Common.m_UserCancelled reset and a RalsaLor server
-''' stand-in fresh from its data file, always on the same loopback port so that the login that
-''' RalsaLorInterface caches stays good.
+''' Each test starts with no connection, no event handlers, orders disabled, Common.m_UserCancelled
+''' reset and a RalsaLor server stand-in fresh from its data file, always on the same loopback port
+''' so that the login that RalsaLorInterface caches stays good.
 ''' </summary>
 Public MustInherit Class ServerTest
     Implements IDisposable
@@ -17,8 +17,13 @@ Public MustInherit Class ServerTest
     Protected Shared Server As RalsaLorServer.Server
 
     Public Sub New()
+        ' Handlers of add-ins and servers that earlier tests left behind are dropped.
+        For Each handlers In GetType(RalsaLorInterface).GetFields(BindingFlags.NonPublic Or BindingFlags.Static).Where(Function(f) GetType([Delegate]).IsAssignableFrom(f.FieldType))
+            handlers.SetValue(Nothing, Nothing)
+        Next
         RalsaLorInterface.CloseConnection()
         Common.m_UserCancelled = False
+        RalsaLorInterface.ordersEnabled = False
         StartServer()
     End Sub
 
@@ -43,7 +48,7 @@ Public MustInherit Class ServerTest
     ''' Runs login, and fills the login dialog as a user would if it shows: user "trader" with
     ''' password "secret" on the test port. Returns what login returned.
     ''' </summary>
-    Protected Shared Function LoggedIn(ByVal login As Func(Of Boolean)) As Boolean
+    Protected Shared Function LoggedIn(Of T)(ByVal login As Func(Of T)) As T
         Dim done As Boolean = False
         Dim user As New Thread(Sub()
                                    Dim dialog = WaitFor(Function(f) TypeOf f Is LoginWindow, Function() done)
@@ -90,6 +95,18 @@ Public MustInherit Class ServerTest
         If box Is Nothing Then Return Nothing
         CloseMessage = CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box))
         box.Invoke(Sub() box.Close())
+    End Function
+
+    ''' <summary>
+    ''' Runs the action while a user closes the message box that it shows; gives the message.
+    ''' </summary>
+    Protected Shared Function MessageOf(ByVal action As Action) As String
+        Dim message As String = Nothing
+        Dim user As New Thread(Sub() message = CloseMessage())
+        user.Start()
+        action()
+        user.Join()
+        Return message
     End Function
 
     ''' <summary>
