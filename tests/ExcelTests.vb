@@ -1,4 +1,3 @@
-Imports ExcelStandIn
 Imports TorneTor.RalsaLor
 Imports Xunit
 
@@ -6,18 +5,7 @@ Imports Xunit
 ''' The toolbar jobs, run from the Excel stand-in as a user types them.
 ''' </summary>
 Public Class ExcelTests
-    Inherits ServerTest
-
-    Private ReadOnly excel As New Host
-
-    Public Overrides Sub Dispose()
-        excel.Quit()
-        MyBase.Dispose()
-    End Sub
-
-    Private Shared Function Lines(ParamArray text As String()) As String
-        Return String.Join(Environment.NewLine, text)
-    End Function
+    Inherits HostTest
 
     <Fact>
     Public Sub StatusLogsInShowingAccountsAndLogsOutHidingThem()
