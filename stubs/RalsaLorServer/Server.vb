@@ -3,7 +3,6 @@
 ' from a small state kept in memory, which starts from data.xml. Orders fill against the prices
 ' that the price command sets; nothing is sent to an exchange.
 Imports System.Globalization
-Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Threading
@@ -12,7 +11,6 @@ Imports System.Xml.Linq
 Public Class Server
 
     Private Class Session
-        Public User As XElement
         Public Accounts As New List(Of String)
         ''' <summary>
         ''' subscriptionId to kind ("price", "position" or "order") and target (a tradable, an
@@ -166,7 +164,7 @@ Public Class Server
                     If parts.Length <> 2 OrElse Not known.Contains(parts(0)) Then Return "not a price field: " & pair
                     values(parts(0)) = parts(1)
                 Next
-                QueuePrice(words(1))
+                Queue("price", words(1), Nothing, "priceUpdates", PriceElement(words(1)))
                 For Each order In orders.Where(Function(o) o("tradableId") = words(1) And o("status") = "working").ToList()
                     Match(order)
                 Next
@@ -182,7 +180,7 @@ Public Class Server
         If user Is Nothing Then
             Return <loginReply><errorCode>1</errorCode><message>Unknown user or wrong password</message></loginReply>
         End If
-        Dim session As New Session With {.User = user}
+        Dim session As New Session
         session.Accounts.AddRange(user.<account>.Select(Function(a) a.Value))
         Dim id As String = Guid.NewGuid().ToString("N")
         sessions(id) = session
@@ -246,11 +244,7 @@ Public Class Server
         Dim side As String = If(order("side") = "Buy", "bought", "sold")
         position(side) = CStr(CInt(position(side)) + CInt(order("lots")))
         position("net") = CStr(CInt(position("bought")) - CInt(position("sold")))
-        For Each session In sessions.Values
-            For Each subscription In session.Subscriptions.Where(Function(s) s.Value(0) = "position" And s.Value(1) = order("traderAccount"))
-                Send(session, subscription.Key, list, {PositionElement(position)})
-            Next
-        Next
+        Queue("position", order("traderAccount"), order("traderAccount"), list, PositionElement(position))
     End Sub
 
     ''' <summary>
@@ -261,18 +255,18 @@ Public Class Server
         QueueOrder(order, "completed", "newOrders")
     End Sub
 
-    Private Sub QueuePrice(ByVal tradableId As String)
-        For Each session In sessions.Values
-            For Each subscription In session.Subscriptions.Where(Function(s) s.Value(0) = "price" And s.Value(1) = tradableId)
-                Send(session, subscription.Key, "priceUpdates", {PriceElement(tradableId)})
-            Next
-        Next
+    Private Sub QueueOrder(ByVal order As Dictionary(Of String, String), ByVal filter As String, ByVal list As String)
+        Queue("order", filter, order("traderAccount"), list, OrderElement(order))
     End Sub
 
-    Private Sub QueueOrder(ByVal order As Dictionary(Of String, String), ByVal filter As String, ByVal list As String)
-        For Each session In sessions.Values.Where(Function(s) s.Accounts.Contains(order("traderAccount")))
-            For Each subscription In session.Subscriptions.Where(Function(s) s.Value(0) = "order" And s.Value(1) = filter)
-                Send(session, subscription.Key, list, {OrderElement(order)})
+    ''' <summary>
+    ''' Queues the item for each subscription of that kind and target, in every session that may see
+    ''' the account (every session when account is Nothing).
+    ''' </summary>
+    Private Sub Queue(ByVal kind As String, ByVal target As String, ByVal account As String, ByVal list As String, ByVal item As XElement)
+        For Each session In sessions.Values.Where(Function(s) account Is Nothing OrElse s.Accounts.Contains(account))
+            For Each subscription In session.Subscriptions.Where(Function(s) s.Value(0) = kind And s.Value(1) = target)
+                Send(session, subscription.Key, list, {item})
             Next
         Next
     End Sub
