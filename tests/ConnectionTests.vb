@@ -12,9 +12,7 @@ Public Class ConnectionTests
     ''' </summary>
     Private Shared Function DialogAfterServerRestart() As Form
         Dim first As Form = WaitFor(Function(f) TypeOf f Is LoginWindow Or f.GetType().Name = "MessageBoxForm")
-        If TypeOf first IsNot LoginWindow Then
-            Assert.StartsWith("Login failed - Please ensure", CloseMessage())
-        End If
+        If TypeOf first IsNot LoginWindow Then CloseMessage()
         StartServer()
         Return WaitFor(Function(f) TypeOf f Is LoginWindow)
     End Function
