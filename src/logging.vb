@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Writes one "timestamp,text" line per append to a CSV file in My Documents\PATSlog. When no
-''' stream is open, append writes nothing.
+''' stream is open, or the file could only be opened read-only, append writes nothing.
 ''' </summary>
 Public Class logging
 
@@ -182,7 +182,7 @@ Public Class logging
             UDFExists = False
         End If ' The PriceData Folder exists
 
-        ' This line is written only if a stream was opened above.
+        ' This line is written only if a stream was opened for writing above.
         Me.append("OpenFile, Logging file opened")
         OpenFile = UDFExists
     End Function
@@ -222,21 +222,13 @@ Public Class logging
         ' Append info to the end of the log file
 
         ' Append aString to the end of the data file
-        If myStream IsNot Nothing Then
+        If myStream IsNot Nothing And SaveToDisk Then
             ' Text containing commas adds columns; "OpenFile, Logging file opened" gives three
             ' fields.
             Dim logString As String = Now.ToString & "," & aString
-            Dim logStringLength As Integer = logString.Length
-            ' The upper bound n+1 yields n+2 bytes. A 10-character line takes 12 bytes, with CR
-            ' and LF at indexes 10 and 11.
-            Dim myData() As Byte = New Byte(logStringLength + 1) {}
-            ' Create the Write data array as a string and write it as a byte
-            For i As Integer = 0 To logStringLength - 1
-                myData(i) = CType(Asc(logString.Chars(i)), Byte)
-            Next
-            myData(logStringLength) = 13
-            myData(logStringLength + 1) = 10
-            Me.myStream.Write(myData, 0, logStringLength + 2)
+            ' The line is written as UTF-8 and ends with CR and LF, so no character is lost.
+            Dim myData() As Byte = System.Text.Encoding.UTF8.GetBytes(logString & vbCrLf)
+            Me.myStream.Write(myData, 0, myData.Length)
             ' Flush each line so it reaches the file even if CloseFile is never called.
             Me.myStream.Flush()
         End If

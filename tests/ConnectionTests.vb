@@ -6,17 +6,6 @@ Imports Xunit
 Public Class ConnectionTests
     Inherits ServerTest
 
-    ''' <summary>
-    ''' With the server down, a cached login fails with a message, so LoginPrompt shows the dialog
-    ''' whether or not an earlier test logged in; the server is back before the user answers it.
-    ''' </summary>
-    Private Shared Function DialogAfterServerRestart() As Form
-        Dim first As Form = WaitFor(Function(f) TypeOf f Is LoginWindow Or f.GetType().Name = "MessageBoxForm")
-        If TypeOf first IsNot LoginWindow Then CloseMessage()
-        StartServer()
-        Return WaitFor(Function(f) TypeOf f Is LoginWindow)
-    End Function
-
     <Fact>
     Public Sub LoginPromptUsesTheDialogThenTheCachedLogin()
         Server.Stop()
@@ -60,10 +49,7 @@ Public Class ConnectionTests
         AddHandler RalsaLorInterface.PriceUpdate, onPrice
         AddHandler RalsaLorInterface.UpdatePricesEvent, onPoll
         Try
-            Assert.True(LoggedIn(AddressOf RalsaLorInterface.LoginPrompt))
-            Dim reply As New Xml.XmlDocument
-            Assert.True(RalsaLorInterface.sendQuery("<priceSubscribeQuery><sessionId>" & RalsaLorInterface.sessionId &
-                "</sessionId><subscriptionId>FTSE-DEC</subscriptionId><tradableIDs>FTSE-DEC</tradableIDs></priceSubscribeQuery>", reply))
+            LogInWithFtsePrices()
             Assert.True(Eventually(Function() polls = 1))
             Server.Command("price FTSE-DEC bid=4999.5")
             Assert.True(Eventually(Function() polls = 2))
@@ -72,6 +58,37 @@ Public Class ConnectionTests
             RemoveHandler RalsaLorInterface.PriceUpdate, onPrice
             RemoveHandler RalsaLorInterface.UpdatePricesEvent, onPoll
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ASlowHandlerHoldsTheNextPollBack()
+        Dim seen As New List(Of String)
+        Dim started As Integer = 0
+        Dim onPrice As PricesEventHandler = Sub(s, e)
+                                                Dim first As String = e.node.SelectSingleNode("bid").InnerText
+                                                Interlocked.Increment(started)
+                                                Thread.Sleep(1500)
+                                                SyncLock seen
+                                                    seen.Add(first & " " & e.node.SelectSingleNode("bid").InnerText)
+                                                End SyncLock
+                                            End Sub
+        AddHandler RalsaLorInterface.PriceUpdate, onPrice
+        Try
+            LogInWithFtsePrices()
+            Assert.True(Eventually(Function() started = 1))
+            Server.Command("price FTSE-DEC bid=4999.5")
+            Assert.True(Eventually(Function() seen.Count = 2))
+            Assert.Equal({"5000 5000", "4999.5 4999.5"}, seen)
+        Finally
+            RemoveHandler RalsaLorInterface.PriceUpdate, onPrice
+        End Try
+    End Sub
+
+    Private Shared Sub LogInWithFtsePrices()
+        Assert.True(LoggedIn(AddressOf RalsaLorInterface.LoginPrompt))
+        Dim reply As New Xml.XmlDocument
+        Assert.True(RalsaLorInterface.sendQuery("<priceSubscribeQuery><sessionId>" & RalsaLorInterface.sessionId &
+            "</sessionId><subscriptionId>FTSE-DEC</subscriptionId><tradableIDs>FTSE-DEC</tradableIDs></priceSubscribeQuery>", reply))
     End Sub
 
     <Fact>
@@ -98,16 +115,38 @@ Public Class ConnectionTests
             Dim connection As New RalsaLorInterface
             Assert.True(LoggedIn(AddressOf RalsaLorInterface.LoginPrompt))
             connection.getAccounts()
+            connection.getOrderTypes("exchange", "Zürich Ω")
         Finally
             Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(keyPath)
         End Try
-        Dim day As Date = Now
-        Dim file As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "PATSlog",
-                                             day.Year & "-" & day.Month.ToString("00") & "-" & day.Day & "-logFile.csv")
-        Dim lines As String() = IO.File.ReadAllLines(file)
+        Dim lines As String() = IO.File.ReadAllLines(LogFile("logFile"))
         Dim opened As Integer = Array.FindLastIndex(lines, Function(l) l.EndsWith(",OpenFile, Logging file opened"))
         Assert.True(opened >= 0)
         Assert.Contains(lines.Skip(opened), Function(l) l.EndsWith(",sendQuery,<accountQuery><sessionId>" & RalsaLorInterface.sessionId & "</sessionId></accountQuery>"))
+        Assert.Contains(lines.Skip(opened), Function(l) l.Contains("<exchange>Zürich Ω</exchange>"))
     End Sub
+
+    <Fact>
+    Public Sub ALogFileThatOnlyOpensReadOnlyIsLeftAsItIs()
+        Dim file As String = LogFile("readOnly")
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(file))
+        IO.File.WriteAllText(file, "kept" & vbCrLf)
+        Try
+            Using reader As New IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+                Dim log As New logging("readOnly")
+                log.append("a line")
+                log.CloseFile()
+            End Using
+            Assert.Equal("kept" & vbCrLf, IO.File.ReadAllText(file))
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    Private Shared Function LogFile(ByVal name As String) As String
+        Dim day As Date = Now
+        Return IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "PATSlog",
+                               day.Year & "-" & day.Month.ToString("00") & "-" & day.Day & "-" & name & ".csv")
+    End Function
 
 End Class

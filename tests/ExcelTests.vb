@@ -21,6 +21,18 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub UnloadingTheAddInAfterAStatusLoginStopsPolling()
+        LoggedIn(Function() excel.Run("click Status"))
+        excel.Quit()
+        Assert.False(RalsaLorInterface.isConnected)
+        Dim again As New ExcelStandIn.Host
+        again.Run("click Status")
+        Assert.True(RalsaLorInterface.isConnected)
+        again.Quit()
+        Assert.False(RalsaLorInterface.isConnected)
+    End Sub
+
+    <Fact>
     Public Sub PickingAnAccountWritesItsFillsSheet()
         LoggedIn(Function() excel.Run("click Status"))
         excel.Run("vba SELROBEX_ordersEnabled True")

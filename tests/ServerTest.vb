@@ -6,9 +6,9 @@ Imports System.Windows.Forms
 Imports TorneTor.RalsaLor
 
 ''' <summary>
-''' Each test starts with no connection, no event handlers, orders disabled, Common.m_UserCancelled
-''' reset and a RalsaLor server stand-in fresh from its data file, always on the same loopback port
-''' so that the login that RalsaLorInterface caches stays good.
+''' Each test starts with no connection, no event handlers, orders disabled, the default poll
+''' interval, Common.m_UserCancelled reset and a RalsaLor server stand-in fresh from its data file,
+''' always on the same loopback port so that the login that RalsaLorInterface caches stays good.
 ''' </summary>
 Public MustInherit Class ServerTest
     Implements IDisposable
@@ -24,6 +24,7 @@ Public MustInherit Class ServerTest
         RalsaLorInterface.CloseConnection()
         Common.m_UserCancelled = False
         RalsaLorInterface.ordersEnabled = False
+        RalsaLorInterface.timerInterval = 500
         StartServer()
     End Sub
 
@@ -42,6 +43,17 @@ Public MustInherit Class ServerTest
         probe.Start()
         FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
+    End Function
+
+    ''' <summary>
+    ''' With the server down, a cached login fails with a message, so LoginPrompt shows the dialog
+    ''' whether or not an earlier test logged in; the server is back before the user answers it.
+    ''' </summary>
+    Protected Shared Function DialogAfterServerRestart() As Form
+        Dim first As Form = WaitFor(Function(f) TypeOf f Is LoginWindow Or f.GetType().Name = "MessageBoxForm")
+        If TypeOf first IsNot LoginWindow Then CloseMessage()
+        StartServer()
+        Return WaitFor(Function(f) TypeOf f Is LoginWindow)
     End Function
 
     ''' <summary>

@@ -34,6 +34,7 @@ Public Class RalsaLorInterface
     Protected Shared orders As Boolean = False
     Private Shared m_ShownUnavailable As Boolean = False
     Private Shared updateQuery As String = ""
+    Private Shared updateLock As New Object
     'Timer for automatic price, position and order updates
 
     Public Sub New()
@@ -44,7 +45,7 @@ Public Class RalsaLorInterface
             Try
                 ' Logging starts only when getKey returns a value that is not Nothing and compares
                 ' unequal to "". Any exception leaves logging off, and because aLog is shared, the
-                ' log file is opened at most once.
+                ' log file is opened at most once until ShutDown closes it.
                 Dim logkeyValue = getKey(logKeyLoc, logkey)
                 If logkeyValue Is Nothing Then
                     'Do not log
@@ -95,9 +96,11 @@ Public Class RalsaLorInterface
 
     Public Shared Sub ShutDown()
         logString("ShutDown, loginCount = " & Str(loginCount))
-        ' Only the last remaining user tears down; the others just decrement. Unlike
-        ' CloseConnection, no ConnectionEvent is raised here, and sessionId keeps its last value.
+        ' Only the last remaining user tears down and leaves the count at 0; the others just
+        ' decrement. Unlike CloseConnection, no ConnectionEvent is raised here, and sessionId keeps
+        ' its last value. The log is closed, and the next instance opens it again.
         If loginCount <= 1 Then
+            loginCount = 0
             m_tmrTimer.Stop()
             m_tmrTimer.Enabled = False
             updateQuery = ""
@@ -105,6 +108,7 @@ Public Class RalsaLorInterface
             ConnectEventArg.sessionID = ""
             If Not aLog Is Nothing Then
                 aLog.CloseFile()
+                aLog = Nothing
             End If
         Else
             loginCount = loginCount - 1
@@ -206,9 +210,6 @@ Public Class RalsaLorInterface
                                     cachedUserName = LoginForm.UserName.Text
                                     cachedPassword = LoginForm.Password.Text
                                     cachedPort = LoginForm.Port.Text
-                                    ' Only a dialog login counts here; a login with cached
-                                    ' credentials does not change loginCount.
-                                    loginCount = loginCount + 1
                                     Common.m_UserCancelled = False
                                 End If
                                 logString("LoginPrompt, Login with username=" & LoginForm.UserName.Text)
@@ -311,12 +312,14 @@ Public Class RalsaLorInterface
     ''' <summary>
     ''' System.Timers.Timer raises Elapsed on a thread-pool thread, so GetUpdates and every event it
     ''' raises run there, not on the thread that created this object. With AutoReset on, a tick can
-    ''' start while the previous one still waits on the server; such ticks wait on the lock in
-    ''' timerSendQuery.
+    ''' start while the previous one still waits on the server or its handlers; such ticks wait on
+    ''' updateLock, so the shared event arguments are filled by one tick at a time.
     ''' </summary>
     Private Shared Sub m_tmrTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles m_tmrTimer.Elapsed
         If isConnected Then
-            GetUpdates()
+            SyncLock updateLock
+                GetUpdates()
+            End SyncLock
         End If
     End Sub
 
