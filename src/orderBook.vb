@@ -184,7 +184,7 @@ Public Class OrderBook
                 "</orderId><tempOrderId>" & xmlText(orderID) & "</tempOrderId></orderCancelQuery>"
                 Dim replyDoc As New Xml.XmlDocument
                 Dim worked As Boolean = sendQuery(cancelQuery, replyDoc)
-                If replyDoc.DocumentElement.Name = "orderCancelReply" And replyDoc.FirstChild.InnerText = "true" Then
+                If worked AndAlso (replyDoc.DocumentElement.Name = "orderCancelReply" And replyDoc.FirstChild.InnerText = "true") Then
                     SELROBEX_cancelOrder = "Cancel request submitted"
                 ElseIf replyDoc.DocumentElement.Name = "errorMessageReply" Then
                     Dim errstr As String = replyDoc.OuterXml
@@ -234,7 +234,7 @@ Public Class OrderBook
                     orderQuery = orderQuery & bodyX
                     Dim replyDoc As New Xml.XmlDocument
                     Dim worked As Boolean = sendQuery(orderQuery, replyDoc)
-                    If replyDoc.DocumentElement.Name = "orderAmendReply" And replyDoc.FirstChild.InnerText = "true" Then
+                    If worked AndAlso (replyDoc.DocumentElement.Name = "orderAmendReply" And replyDoc.FirstChild.InnerText = "true") Then
                         SELROBEX_amendOrder = "amend requested"
                     ElseIf replyDoc.DocumentElement.Name = "errorMessageReply" Then
                         Dim errstr As String = replyDoc.OuterXml

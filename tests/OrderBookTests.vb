@@ -23,6 +23,14 @@ Public Class OrderBookTests
         Return Server.Answer("<updateQuery><sessionId>" & session & "</sessionId></updateQuery>").Descendants("order").ToList()
     End Function
 
+    ''' <summary>
+    ''' The server goes away while the connection still counts as up: the next poll is far off.
+    ''' </summary>
+    Private Sub StopServerBetweenPolls()
+        book.SELROBEX_setUpdateInterval(600000)
+        Server.Stop()
+    End Sub
+
     <Fact>
     Public Sub OrdersEnabledReadsFalseUntilSetOnAConnection()
         Assert.False(book.SELROBEX_ordersEnabled)
@@ -59,6 +67,8 @@ Public Class OrderBookTests
         Assert.Equal("Cancel request submitted", book.SELROBEX_cancelOrder(id))
         Assert.Equal("cancelled", ServerOrders("completed").Single().<status>.Value)
         Assert.Equal("Error Cancel: message=No working order " & id & " for order: " & id, book.SELROBEX_cancelOrder(id))
+        StopServerBetweenPolls()
+        Assert.Equal("Error Unknown", book.SELROBEX_cancelOrder(id))
     End Sub
 
     <Fact>
@@ -70,6 +80,8 @@ Public Class OrderBookTests
         Dim order = ServerOrders("working").Single()
         Assert.Equal("4 4980.5", order.<lots>.Value & " " & order.<price>.Value)
         Assert.Equal("No change requested", book.SELROBEX_amendOrder(id, "", "", "ACC1", "FTSE-DEC"))
+        StopServerBetweenPolls()
+        Assert.Equal("Error Unknown", book.SELROBEX_amendOrder(id, "3", "", "ACC1", "FTSE-DEC"))
     End Sub
 
     <Fact>
