@@ -52,6 +52,7 @@ Public Class SELROBEXOrders
                 If Common.m_UserCancelled Then
                     RalsaLorConnection.logMsgBox("You will need to re-open the Document to be able to Login to the RalsaLor Automation server", MsgBoxStyle.OkOnly, Nothing)
                 End If
+                LogOut()
             End If
         End If
     End Function
@@ -212,8 +213,9 @@ Public Class SELROBEXOrders
 
 #Region "Negotiation with the RalsaLor Automation Server from this RTD Module "
     ''' <summary>
-    ''' The interface is created and its events hooked only once. Later calls only check the login
-    ''' and show the prompt if the connection is gone.
+    ''' The interface is created and its events hooked only once; a start that cannot log in
+    ''' releases them through LogOut. Later calls only check the login and show the prompt if the
+    ''' connection is gone.
     ''' </summary>
     Private Function RalsaLorConnected() As Boolean
         Dim retVal As Boolean = False
@@ -323,9 +325,10 @@ Public Class SELROBEXOrders
                             If ord.ValueTypeValid(elementName) = True Then
                                 If orderTypes.Contains(node.Name) Then
                                     Dim cnv As Type = CType(orderTypes(node.Name), Type)
-                                    ' A value that cannot be converted throws, and the catch below
-                                    ' then skips the remaining fields of this update.
-                                    Dim valueObject As Object = Convert.ChangeType(node.InnerText, cnv)
+                                    ' Numbers come from the server with a dot decimal, whatever the
+                                    ' culture. A value that cannot be converted throws, and the catch
+                                    ' below then skips the remaining fields of this update.
+                                    Dim valueObject As Object = Convert.ChangeType(node.InnerText, cnv, Globalization.CultureInfo.InvariantCulture)
                                     ord.UpdateValue(node.Name, valueObject)
                                 Else
                                     ord.UpdateValue(node.Name, node.InnerText)
@@ -346,7 +349,7 @@ Public Class SELROBEXOrders
                             If ord.ValueTypeValid(elementName) = True Then
                                 If orderTypes.Contains(node.Name) Then
                                     Dim cnv As Type = CType(orderTypes(node.Name), Type)
-                                    Dim valueObject As Object = Convert.ChangeType(node.InnerText, cnv)
+                                    Dim valueObject As Object = Convert.ChangeType(node.InnerText, cnv, Globalization.CultureInfo.InvariantCulture)
                                     ord.UpdateValue(node.Name, valueObject)
                                 Else
                                     ord.UpdateValue(node.Name, node.InnerText)

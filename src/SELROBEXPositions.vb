@@ -47,6 +47,7 @@ Public Class SELROBEXPositions
                 If Common.m_UserCancelled Then
                     MsgBox("You will need to re-open the Document to be able to Login to the RalsaLor Automation server")
                 End If
+                LogOut()
             End If
         End If
     End Function
@@ -269,8 +270,7 @@ Public Class SELROBEXPositions
             Dim count As Integer = 0
             Dim I As Integer
             Dim account As String
-            ' On reconnect every known account is subscribed again, including accounts with no
-            ' contracts.
+            ' On reconnect every account that holds a contract is subscribed again.
             If e.connected Then
                 If accountCollection Is Nothing Then
                 Else
@@ -279,7 +279,7 @@ Public Class SELROBEXPositions
                         I = 0
                         For I = 0 To count - 1
                             account = CType(accountCollection.GetKey(I), String)
-                            subscribePositions(account)
+                            If CType(accountCollection.GetByIndex(I), SortedList).Count > 0 Then subscribePositions(account)
                         Next
                     End If
 
@@ -347,11 +347,12 @@ Public Class SELROBEXPositions
                             For Each node As XmlNode In e.node.ChildNodes
                                 If positionObj.ValueTypeValid(node.Name) = True Then
                                     If positionTypes.Contains(node.Name) Then
-                                        ' this converts from string to the proper value
+                                        ' this converts from string to the proper value; numbers
+                                        ' come with a dot decimal, whatever the culture
                                         Dim cnv As Type = CType(positionTypes(node.Name), Type)
                                         ' A conversion failure throws, and the silent catch skips
                                         ' the rest of this update.
-                                        Dim valueObject As Object = Convert.ChangeType(node.InnerText, cnv)
+                                        Dim valueObject As Object = Convert.ChangeType(node.InnerText, cnv, Globalization.CultureInfo.InvariantCulture)
                                         positionObj.UpdateValue(node.Name, valueObject)
                                     Else
                                         positionObj.UpdateValue(node.Name, node.InnerText)

@@ -306,6 +306,7 @@ Public Class SELROBEXPrices
             RalsaLorConnection.GetMataDataDescriptions("PriceData", priceSubscriptionStrings, priceTypes)
         ElseIf m_UserCancelled Then
             MsgBox("You will need to re-open the Document to be able to Login to the RalsaLor Automation server")
+            LogOut()
         End If
     End Function
 
@@ -595,10 +596,11 @@ Public Class SELROBEXPrices
                             If rtd.ValueTypeValid(child.Name) Then
                                 If priceTypes.Contains(child.Name) Then
                                     ttype = CType(priceTypes(child.Name), Type)
-                                    ' If the text does not convert to the listed type, the
-                                    ' exception ends the loop and the later fields of this message
-                                    ' are dropped.
-                                    value = Convert.ChangeType(child.InnerText, ttype)
+                                    ' Numbers come with a dot decimal, whatever the culture. If
+                                    ' the text does not convert to the listed type, the exception
+                                    ' ends the loop and the later fields of this message are
+                                    ' dropped.
+                                    value = Convert.ChangeType(child.InnerText, ttype, Globalization.CultureInfo.InvariantCulture)
                                     rtd.UpdateValue(child.Name, value)
                                 Else
                                     ' Value types without a listed type are stored as raw text.

@@ -98,7 +98,7 @@ Public Class Connect
             If RalsaLorConnection Is Nothing Then
                 RalsaLorConnection = New RalsaLorInterface
                 ' The events are Shared on RalsaLorInterface, so the handlers stay attached until
-                ' removed in OnDisconnection.
+                ' removed at logout or in OnDisconnection.
                 AddHandler RalsaLorInterface.OrderEnabledEvent, AddressOf Me.orderEnabledStateChanged
                 AddHandler RalsaLorInterface.ConnectionEvent, AddressOf Me.connectionStateChanged
             End If
@@ -253,7 +253,7 @@ Public Class Connect
     End Function
     ''' <summary>
     ''' Toggles the connection: logs out when connected, otherwise prompts for login. After logout
-    ''' the interface is dropped and the next click creates a new one.
+    ''' the interface and its handlers are dropped and the next click creates new ones.
     ''' </summary>
     Private Sub statusButton_Click(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef CancelDefault As Boolean) Handles statusButton.Click
         If RalsaLorConnection Is Nothing Then
@@ -263,6 +263,8 @@ Public Class Connect
             If RalsaLorInterface.isConnected Then
                 ShowWebServerDownMsg = False
                 RalsaLorInterface.CloseConnection()
+                RemoveHandler RalsaLorInterface.ConnectionEvent, AddressOf Me.connectionStateChanged
+                RemoveHandler RalsaLorInterface.OrderEnabledEvent, AddressOf Me.orderEnabledStateChanged
                 RalsaLorConnection = Nothing
             Else
                 Common.m_UserCancelled = False

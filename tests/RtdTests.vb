@@ -1,11 +1,23 @@
+Imports System.Globalization
+Imports System.Threading
 Imports TorneTor.RalsaLor
 Imports Xunit
 
 ''' <summary>
-''' The cell formulas, entered in the Excel stand-in, which drives each RTD server.
+''' The cell formulas, entered in the Excel stand-in, which drives each RTD server, on a machine
+''' whose culture writes numbers with a decimal comma.
 ''' </summary>
 Public Class RtdTests
     Inherits HostTest
+
+    Public Sub New()
+        CultureInfo.DefaultThreadCurrentCulture = New CultureInfo("de-DE")
+    End Sub
+
+    Public Overrides Sub Dispose()
+        CultureInfo.DefaultThreadCurrentCulture = Nothing
+        MyBase.Dispose()
+    End Sub
 
     <Fact>
     Public Sub PriceCellFollowsThePriceAndItsLastCellUnsubscribes()
@@ -33,13 +45,25 @@ Public Class RtdTests
 
     <Fact>
     Public Sub OrderCellFollowsTheOrderByEitherId()
+        ' A first start whose login is cancelled leaves nothing behind that stops the next one.
+        Server.Stop()
+        Dim user As New Thread(Sub()
+                                   FillLogin(DialogAfterServerRestart(), "", False)
+                                   CloseMessage()
+                               End Sub)
+        user.Start()
+        Assert.Equal("A1 = #N/A (SELROBEX.ORDERS did not start)", excel.Run("rtd A1 SELROBEX.ORDERS ORD1 status"))
+        user.Join()
+
         LogInWithOrders()
-        Assert.Equal("ACC1.FTSE-DEC.1", excel.Run("vba SELROBEX_submitOrder FTSE-DEC ACC1 Buy 1 4990 """" Limit """" """" """""))
+        Assert.Equal("ACC1.FTSE-DEC.1", excel.Run("vba SELROBEX_submitOrder FTSE-DEC ACC1 Buy 1 4990.5 """" Limit """" """" """""))
         excel.Run("rtd A1 SELROBEX.ORDERS ACC1.FTSE-DEC.1 status")
         excel.Run("rtd B1 SELROBEX.ORDERS ORD1 status")
         Assert.True(Eventually(Function() excel.Run("sheet").EndsWith(Lines("A1 = working", "B1 = working"))))
         Server.Command("price FTSE-DEC ask=4990")
         Assert.True(Eventually(Function() excel.Run("sheet").EndsWith(Lines("A1 = filled", "B1 = filled"))))
+        excel.Run("rtd C1 SELROBEX.ORDERS ORD1 price")
+        Assert.Equal(4990.5, Cell(1, 3))
     End Sub
 
     <Fact>
