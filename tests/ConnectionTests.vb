@@ -109,7 +109,7 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub LogKeyWritesQueriesToTheDatedLogFile()
-        Const keyPath As String = "SOFTWARE\\JavaSoft\\Prefs\\ralsalor\\pts_test\\System\\ExcelLog"
+        Const keyPath As String = "SOFTWARE\JavaSoft\Prefs\ralsalor\pts_test\System\ExcelLog"
         Microsoft.Win32.Registry.CurrentUser.CreateSubKey(keyPath).SetValue("enabled", "true")
         Try
             Dim connection As New RalsaLorInterface

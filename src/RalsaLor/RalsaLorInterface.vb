@@ -6,10 +6,10 @@ Imports Microsoft.VisualBasic
 
 Namespace RalsaLor
 Public Class RalsaLorInterface
-    Shared logKeyLoc As String = "SOFTWARE\\JavaSoft\\Prefs\\ralsalor\\pts_test\\System\\ExcelLog"
+    Shared logKeyLoc As String = "SOFTWARE\JavaSoft\Prefs\ralsalor\pts_test\System\ExcelLog"
     Shared logkey As String = "enabled"
     Shared aLog As logging = Nothing
-    Shared OfficeExcel As String = "SOFTWARE\\Microsoft\\Office\\11.0\\Excel\\Options"
+    Shared OfficeExcel As String = "SOFTWARE\Microsoft\Office\11.0\Excel\Options"
     Shared key As String = "RTDThrottleInterval"
     Shared m_sessionId As String = ""
     Shared urlServlet As String = ""
