@@ -21,7 +21,7 @@ Public Class SELROBEXOrders
     Private m_colRTDData As SortedList 'data collection for this Server
     Private orderSubscriptionStrings() As String
     ''' <summary>
-    ''' Maps field name to Type and is filled by GetMataDataDescriptions. Incoming text for a field
+    ''' Maps field name to Type and is filled by GetMetaDataDescriptions. Incoming text for a field
     ''' found here is converted to that Type; other fields stay strings.
     ''' </summary>
     Private orderTypes As New SortedList
@@ -45,7 +45,7 @@ Public Class SELROBEXOrders
                 m_colRTDData = New SortedList
                 ' This must run after the connection is up, because every new Subscription takes
                 ' orderSubscriptionStrings as its list of accepted value types.
-                RalsaLorConnection.GetMataDataDescriptions("OrderData", orderSubscriptionStrings, orderTypes)
+                RalsaLorConnection.GetMetaDataDescriptions("OrderData", orderSubscriptionStrings, orderTypes)
             Else
                 ' The flag is checked again because it can change while RalsaLorConnected runs the
                 ' login prompt. The message only shows when that prompt was cancelled.

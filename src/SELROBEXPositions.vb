@@ -42,7 +42,7 @@ Public Class SELROBEXPositions
                 ' Accounts load before the metadata. CreateAccounts clears the list, so a restart
                 ' drops every position subscription.
                 CreateAccounts()
-                RalsaLorConnection.GetMataDataDescriptions("PositionData", positionSubscriptionStrings, positionTypes)
+                RalsaLorConnection.GetMetaDataDescriptions("PositionData", positionSubscriptionStrings, positionTypes)
             Else
                 If Common.m_UserCancelled Then
                     MsgBox("You will need to re-open the Document to be able to Login to the RalsaLor Automation server")
@@ -119,15 +119,15 @@ Public Class SELROBEXPositions
         Dim I As Integer
         Dim positionCount As Integer
         Dim J As Integer
-        Dim contractCount As Integer
+        Dim accountCount As Integer
         Dim positions As SortedList
         Dim position As Subscription
         Dim rtn As Boolean = False
         Try
-            contractCount = accountCollection.Count
-            If contractCount > 0 Then
+            accountCount = accountCollection.Count
+            If accountCount > 0 Then
                 'loop accounts
-                For J = 0 To contractCount - 1
+                For J = 0 To accountCount - 1
                     positions = CType(accountCollection.GetByIndex(J), SortedList)
                     positionCount = positions.Count
                     If positionCount > 0 Then
@@ -154,9 +154,9 @@ Public Class SELROBEXPositions
                         ' later ConnectData subscribes it again.
                         If positionCount <= 0 And rtn = True Then
                             ' no more position in account so unsubscribe
-                            Dim accont As String = Convert.ToString(accountCollection.GetKey(J))
-                            unsubscribePositions(accont)
-                            positions.Remove(accont)
+                            Dim account As String = Convert.ToString(accountCollection.GetKey(J))
+                            unsubscribePositions(account)
+                            positions.Remove(account)
                         End If
                     End If
                 Next
@@ -179,12 +179,12 @@ Public Class SELROBEXPositions
         Dim cols As Integer = 0
         Dim I, J, K As Integer
         Try
-            Dim contractCount As Integer = accountCollection.Count
+            Dim accountCount As Integer = accountCollection.Count
             Dim positions As SortedList
             Dim position As Subscription
             Dim positionCount, positionCountChanged As Integer
-            If contractCount > 0 Then
-                For J = 0 To contractCount - 1
+            If accountCount > 0 Then
+                For J = 0 To accountCount - 1
                     positions = CType(accountCollection.GetByIndex(J), SortedList)
                     positionCount = positions.Count
                     If positionCount > 0 Then
@@ -205,7 +205,7 @@ Public Class SELROBEXPositions
                 ReDim result(1, countChanged)
 
                 If countChanged > 0 Then
-                    For J = 0 To contractCount - 1
+                    For J = 0 To accountCount - 1
                         positions = CType(accountCollection.GetByIndex(J), SortedList)
                         positionCount = positions.Count
                         If positionCount > 0 Then

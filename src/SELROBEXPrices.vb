@@ -36,9 +36,9 @@ Public Class Subscription
 
         If preallocate Then
             ' create subscription based on the supported Values(? price bid, ask, hilo, etc)
-            Dim price As String
-            For Each price In m_Strings
-                AddElement(price, -1)
+            Dim valueType As String
+            For Each valueType In m_Strings
+                AddElement(valueType, -1)
             Next
         End If
 
@@ -303,7 +303,7 @@ Public Class SELROBEXPrices
             m_colRTDData = New SortedList
             ' priceSubscriptionStrings becomes the value type list of every new Subscription, and
             ' PriceUpdate uses priceTypes to convert incoming text.
-            RalsaLorConnection.GetMataDataDescriptions("PriceData", priceSubscriptionStrings, priceTypes)
+            RalsaLorConnection.GetMetaDataDescriptions("PriceData", priceSubscriptionStrings, priceTypes)
         ElseIf m_UserCancelled Then
             MsgBox("You will need to re-open the Document to be able to Login to the RalsaLor Automation server")
             LogOut()
@@ -413,7 +413,7 @@ Public Class SELROBEXPrices
         Dim index As Integer = m_colRTDData.Count
 
         Dim i As Integer = 0
-        Dim attributeMax As Integer = 0
+        Dim j As Integer = 0
         Dim rtd As Subscription
 
         Dim total As Integer
@@ -421,8 +421,8 @@ Public Class SELROBEXPrices
             index = m_colRTDData.Count
             ' get total changes
             If (index > 0) Then
-                For attributeMax = 0 To index - 1
-                    rtd = CType(m_colRTDData.GetByIndex(attributeMax), Subscription)
+                For j = 0 To index - 1
+                    rtd = CType(m_colRTDData.GetByIndex(j), Subscription)
                     If (Not rtd Is Nothing) Then
                         ' This count fixes the array size. AppendChangedValues writes the same
                         ' set: changed slots whose topic is not -1.
@@ -438,8 +438,8 @@ Public Class SELROBEXPrices
 
                 If totaldata > 0 Then
                     index = m_colRTDData.Count
-                    For attributeMax = 0 To index - 1
-                        rtd = CType(m_colRTDData.GetByIndex(attributeMax), Subscription)
+                    For j = 0 To index - 1
+                        rtd = CType(m_colRTDData.GetByIndex(j), Subscription)
                         If (Not rtd Is Nothing) Then
                             rtd.AppendChangedValues(arrData, i, totaldata)
                         End If

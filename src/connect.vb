@@ -42,19 +42,19 @@ Public Class Connect
     ''' orders button stay hidden until a connection is reported.
     ''' </summary>
     Sub OnStartupComplete(ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnStartupComplete
-        Dim ws As Microsoft.Office.Core.CommandBars
+        Dim bars As Microsoft.Office.Core.CommandBars
         Dim cb As Microsoft.Office.Core.CommandBar
         Dim ex As Exception
         Try
             ' CommandBars.Item throws when the toolbar does not exist yet; that case leaves cb
             ' Nothing and the bar is added below.
-            ws = applicationObject.CommandBars
-            cb = ws.Item("RalsaLor")
+            bars = applicationObject.CommandBars
+            cb = bars.Item("RalsaLor")
         Catch ex
         End Try
         Try
             If cb Is Nothing Then
-                cb = ws.Add("RalsaLor")
+                cb = bars.Add("RalsaLor")
             End If
             If cb IsNot Nothing Then
                 Dim c As Microsoft.Office.Core.CommandBarControl
@@ -94,7 +94,7 @@ Public Class Connect
                 End If
             End If
             cb = Nothing
-            ws = Nothing
+            bars = Nothing
             If RalsaLorConnection Is Nothing Then
                 RalsaLorConnection = New RalsaLorInterface
                 ' The events are Shared on RalsaLorInterface, so the handlers stay attached until
@@ -312,14 +312,14 @@ Public Class Connect
                             If RalsaLorInterface.sendQuery(query, xmld) Then
                                 'Scroll thru the fills and write them to the sheet
                                 Dim wb As Microsoft.Office.Interop.Excel.Workbook = xlapp.ActiveWorkbook
-                                Dim lastSheer As Microsoft.Office.Interop.Excel.Worksheet
+                                Dim lastSheet As Microsoft.Office.Interop.Excel.Worksheet
                                 If wb Is Nothing Then
-                                    ' With no workbook open a new one is added, and lastSheer
+                                    ' With no workbook open a new one is added, and lastSheet
                                     ' stays Nothing so Excel chooses where the sheet goes.
                                     wb = xlapp.Workbooks.Add
-                                    lastSheer = Nothing
+                                    lastSheet = Nothing
                                 Else
-                                    lastSheer = wb.Worksheets.Item(wb.Worksheets.Count)
+                                    lastSheet = wb.Worksheets.Item(wb.Worksheets.Count)
                                 End If
                                 Dim ws As Microsoft.Office.Interop.Excel.Worksheet
                                 Dim xmlData As String
@@ -343,7 +343,7 @@ Public Class Connect
                                         If ws Is Nothing Then
                                             ' New report sheets go after the last sheet that
                                             ' existed before this run.
-                                            ws = wb.Worksheets.Add(, lastSheer)
+                                            ws = wb.Worksheets.Add(, lastSheet)
                                             ws.Name = fillReportName
                                         End If
                                         If ws IsNot Nothing Then

@@ -333,7 +333,7 @@ Public Class OrderBook
             Dim c As New System.Collections.SortedList
             ' The function's own result is handed to the call and returned as it stands
             ' afterwards. The sorted list is not used after the call.
-            RalsaLorConnection.GetMataDataDescriptions("PriceData", SELROBEX_getPriceDataStrings, c)
+            RalsaLorConnection.GetMetaDataDescriptions("PriceData", SELROBEX_getPriceDataStrings, c)
         End If
     End Function
 
@@ -342,7 +342,7 @@ Public Class OrderBook
         SELROBEX_getPositionDataStrings = New String() {"error getting positionData strings"}
         If RalsaLorConnected() Then
             Dim c As New System.Collections.SortedList
-            RalsaLorConnection.GetMataDataDescriptions("PositionData", SELROBEX_getPositionDataStrings, c)
+            RalsaLorConnection.GetMetaDataDescriptions("PositionData", SELROBEX_getPositionDataStrings, c)
         End If
     End Function
 
@@ -352,7 +352,7 @@ Public Class OrderBook
         SELROBEX_getOrderDataStrings = New String() {"error getting OrdersData strings"}
         If RalsaLorConnected() Then
             Dim c As New System.Collections.SortedList
-            RalsaLorConnection.GetMataDataDescriptions("OrderData", SELROBEX_getOrderDataStrings, c)
+            RalsaLorConnection.GetMetaDataDescriptions("OrderData", SELROBEX_getOrderDataStrings, c)
         End If
     End Function
 

@@ -10,7 +10,7 @@ Public Class RalsaLorInterface
     Shared logkey As String = "enabled"
     Shared aLog As logging = Nothing
     Shared OfficeExcel As String = "SOFTWARE\Microsoft\Office\11.0\Excel\Options"
-    Shared key As String = "RTDThrottleInterval"
+    Shared throttleKey As String = "RTDThrottleInterval"
     Shared m_sessionId As String = ""
     Shared urlServlet As String = ""
     Shared minimumInterval As Integer = 100  'Timer interval can't go less than this
@@ -27,11 +27,11 @@ Public Class RalsaLorInterface
     ''' </summary>
     Shared PriceEventArg As New PriceEventArgs
     Shared PositionEventArg As New PositionEventArgs
-    Shared order As New OrderUpdateEventArgs()
-    Shared e As New System.EventArgs()
+    Shared OrderUpdateEventArg As New OrderUpdateEventArgs()
+    Shared UpdateEventArg As New System.EventArgs()
     Shared ConnectEventArg As New ConnectionEventArgs
     Shared OrderEnabledEventArg As New OrderEnabledEventArgs
-    Protected Shared orders As Boolean = False
+    Protected Shared m_ordersEnabled As Boolean = False
     Private Shared m_ShownUnavailable As Boolean = False
     Private Shared updateQuery As String = ""
     Private Shared updateLock As New Object
@@ -128,18 +128,18 @@ Public Class RalsaLorInterface
         updateQuery = ""
         ConnectEventArg.connected = False
         ConnectEventArg.sessionID = ""
-        RaiseConenctionEvent()
+        RaiseConnectionEvent()
         loginCount = 0
     End Sub
 
     Public Shared Property ordersEnabled() As Boolean
         Get
-            ordersEnabled = orders
+            ordersEnabled = m_ordersEnabled
         End Get
         Set(ByVal Value As Boolean)
             ' The event is raised on every set, even when the value does not change.
-            orders = Value
-            OrderEnabledEventArg.orderEnabled = orders
+            m_ordersEnabled = Value
+            OrderEnabledEventArg.orderEnabled = m_ordersEnabled
             RaiseOrderEnabledEvent()
         End Set
     End Property
@@ -179,9 +179,9 @@ Public Class RalsaLorInterface
             Exit Function
         End If
 
-        Dim serverAvailabe As Boolean = True
+        Dim serverAvailable As Boolean = True
 
-        If serverAvailabe Then
+        If serverAvailable Then
             m_ShownUnavailable = False
             If Not Common.m_UserCancelled Then
                 ' Cached credentials are tried only when all three are non-empty. cachedUserName
@@ -270,9 +270,9 @@ Public Class RalsaLorInterface
                             ' minimumInterval and so falls back to DefaultInterval (500 unless
                             ' changed through timerInterval). A value of 50 also falls back; a
                             ' value of 250 is used as is.
-                            Dim stuff = getKey(OfficeExcel, key)
-                            If stuff IsNot Nothing Then
-                                interv = CInt(stuff)
+                            Dim throttleInterval = getKey(OfficeExcel, throttleKey)
+                            If throttleInterval IsNot Nothing Then
+                                interv = CInt(throttleInterval)
                                 If interv < minimumInterval Then interv = DefaultInterval
                             End If
                             m_tmrTimer.Interval = interv
@@ -280,7 +280,7 @@ Public Class RalsaLorInterface
                             m_tmrTimer.Start()
                             ConnectEventArg.connected = True
                             ConnectEventArg.sessionID = m_sessionId
-                            RaiseConenctionEvent()
+                            RaiseConnectionEvent()
                         Case "errorCode"
                             node = respXmlDoc.DocumentElement.ChildNodes.Item(1)
                             MsgBox("Login failed - " & node.InnerText, MsgBoxStyle.Critical)
@@ -446,13 +446,13 @@ Public Class RalsaLorInterface
                     ' order orders, positions, prices, and only for kinds that had at least one
                     ' item.
                     If orderUpdate = True Then
-                        RaiseEvent OrderUpdateEvent(Nothing, e)
+                        RaiseEvent OrderUpdateEvent(Nothing, UpdateEventArg)
                     End If
                     If positionUpdate = True Then
-                        RaiseEvent UpdatePositionEvent(Nothing, e)
+                        RaiseEvent UpdatePositionEvent(Nothing, UpdateEventArg)
                     End If
                     If priceUpdate = True Then
-                        RaiseEvent UpdatePricesEvent(Nothing, e)
+                        RaiseEvent UpdatePricesEvent(Nothing, UpdateEventArg)
                     End If
                 Else
                     logString("GetUpdates, timerSendQuery returned False")
@@ -517,10 +517,10 @@ Public Class RalsaLorInterface
     End Sub
 
     Private Shared Sub dealWithOrder(ByVal node As Xml.XmlNode, ByVal subscr As String, ByVal eventType As orderUpdateType)
-        ' order is a shared instance; clearing both ids first keeps a node without ids from
-        ' reusing the previous order's ids.
-        order.OrderId = ""
-        order.TempId = ""
+        ' OrderUpdateEventArg is a shared instance; clearing both ids first keeps a node without
+        ' ids from reusing the previous order's ids.
+        OrderUpdateEventArg.OrderId = ""
+        OrderUpdateEventArg.TempId = ""
         Dim child As Xml.XmlNode
         Dim Name As String
         Dim Value As String
@@ -528,21 +528,21 @@ Public Class RalsaLorInterface
             Name = child.Name
             Value = child.InnerText
             If Name = "orderId" Then
-                order.OrderId = Value
+                OrderUpdateEventArg.OrderId = Value
             ElseIf Name = "tempOrderId" Then
-                order.TempId = Value
+                OrderUpdateEventArg.TempId = Value
             End If
         Next
 
         ' Either id is enough to raise the event. The log line below is written whether or not the
         ' event was raised.
-        If order.OrderId <> "" Or order.TempId <> "" Then
-            order.subscr = subscr
-            order.node = node
-            order.orderEventType = eventType
-            RaiseEvent updateOrder(Nothing, order)
+        If OrderUpdateEventArg.OrderId <> "" Or OrderUpdateEventArg.TempId <> "" Then
+            OrderUpdateEventArg.subscr = subscr
+            OrderUpdateEventArg.node = node
+            OrderUpdateEventArg.orderEventType = eventType
+            RaiseEvent updateOrder(Nothing, OrderUpdateEventArg)
         End If
-        Call logString("dealWithOrder, orderID=," & order.OrderId & ", TempId=," & order.TempId & ", subscr=," & subscr)
+        Call logString("dealWithOrder, orderID=," & OrderUpdateEventArg.OrderId & ", TempId=," & OrderUpdateEventArg.TempId & ", subscr=," & subscr)
     End Sub
 
     Private Shared Function timerSendQuery(ByVal xml As String, ByRef xmlDoc As Xml.XmlDocument) As Boolean
@@ -581,10 +581,10 @@ Public Class RalsaLorInterface
                 m_tmrTimer.Stop()
                 updateQuery = ""
                 If ConnectEventArg.connected Then
-                    logString("timerSendQuery, RaiseConenctionEventThread called for disconnect")
+                    logString("timerSendQuery, RaiseConnectionEventThread called for disconnect")
                     ConnectEventArg.connected = False
                     ConnectEventArg.sessionID = ""
-                    RaiseConenctionEventThread()
+                    RaiseConnectionEventThread()
                 End If
             End Try
         End SyncLock
@@ -625,10 +625,10 @@ Public Class RalsaLorInterface
                 m_tmrTimer.Stop()
                 updateQuery = ""
                 If ConnectEventArg.connected Then
-                    logString("sendQuery, RaiseConenctionEventThread called for disconnect")
+                    logString("sendQuery, RaiseConnectionEventThread called for disconnect")
                     ConnectEventArg.connected = False
                     ConnectEventArg.sessionID = ""
-                    RaiseConenctionEventThread()
+                    RaiseConnectionEventThread()
                 End If
             End Try
         End SyncLock
@@ -642,13 +642,13 @@ Public Class RalsaLorInterface
         If Not aLog Is Nothing Then aLog.append(CStr(Prompt))
         logMsgBox = MsgBox(Prompt, Buttons, Title)
     End Function
-    Private Shared Sub RaiseConenctionEventThread()
+    Private Shared Sub RaiseConnectionEventThread()
         ' The connection event runs on a new thread, so the failing call returns without waiting
         ' for handlers, and handlers run on neither the timer thread nor the caller's thread.
-        Dim sendThread As New System.Threading.Thread(AddressOf RaiseConenctionEvent)
+        Dim sendThread As New System.Threading.Thread(AddressOf RaiseConnectionEvent)
         sendThread.Start()
     End Sub
-    Private Shared Sub RaiseConenctionEvent()
+    Private Shared Sub RaiseConnectionEvent()
         RaiseEvent ConnectionEvent(Nothing, ConnectEventArg)
     End Sub
     Public Shared Function URLEncode(ByVal Data As String) As String
@@ -764,7 +764,7 @@ Public Class RalsaLorInterface
         End If
     End Function
 
-    Public Sub GetMataDataDescriptions(ByVal filter As String, ByRef subscriptionStrings As String(), ByRef subscriptionTypes As System.Collections.SortedList)
+    Public Sub GetMetaDataDescriptions(ByVal filter As String, ByRef subscriptionStrings As String(), ByRef subscriptionTypes As System.Collections.SortedList)
         'This will take the XMLMetaData result and parse it into a string array of 
         ' descriptions and subscription types
 
