@@ -96,7 +96,7 @@ Public Class SELROBEXOrders
                         Order.AddElement(ValueType, TopicID)
                         ' The cell shows the last known value at once; later changes arrive
                         ' through RefreshData.
-                        Return CType(Order.GetLastValue(ValueType), Object)
+                        Return Order.GetLastValue(ValueType)
                     Else
                         Return "Unrecognized value requested " & ValueType
                     End If
@@ -154,15 +154,13 @@ Public Class SELROBEXOrders
     ''' Excel polls this; returning 1 reports the server as alive.
     ''' </summary>
     Public Function Heartbeat() As Integer Implements Excel.IRtdServer.Heartbeat
-        Dim heartbeatID As Integer = 1
-        Return heartbeatID
+        Return 1
     End Function
 
     Public Function RefreshData(ByRef TopicCount As Integer) As System.Array Implements Excel.IRtdServer.RefreshData
         TopicCount = 0
         Dim result(,) As Object = Nothing
         Dim countChanged As Integer = 0
-        Dim cols As Integer = 0
         Dim I As Integer
         Try
             Dim Count As Integer = m_colRTDData.Count
@@ -263,7 +261,6 @@ Public Class SELROBEXOrders
     End Sub
     Private Sub connectionStateChanged(ByVal sender As Object, ByVal e As TorneTor.RalsaLor.ConnectionEventArgs)
         Try
-            Dim index As Integer = 0
             If e.connected Then
                 subscribeOrders("working")
                 subscribeOrders("completed")
@@ -309,7 +306,7 @@ Public Class SELROBEXOrders
     Sub My_updateOrder(ByVal sender As Object, ByVal e As TorneTor.RalsaLor.OrderUpdateEventArgs)
         Try
 
-            Dim elementName, elementValue As String
+            Dim elementName As String
             Dim ord As Subscription
             ' The update is applied to the entry under OrderId and, separately, to the entry under
             ' TempId, so a cell keyed by either ID sees it.
@@ -319,7 +316,6 @@ Public Class SELROBEXOrders
                     If Not ord Is Nothing Then
                         For Each node As XmlNode In e.node.ChildNodes
                             elementName = node.Name
-                            elementValue = node.InnerText
                             ' Only fields that the Subscription accepts are stored; other child
                             ' nodes are ignored.
                             If ord.ValueTypeValid(elementName) = True Then
@@ -345,7 +341,6 @@ Public Class SELROBEXOrders
                     If Not ord Is Nothing Then
                         For Each node As XmlNode In e.node.ChildNodes
                             elementName = node.Name
-                            elementValue = node.InnerText
                             If ord.ValueTypeValid(elementName) = True Then
                                 If orderTypes.Contains(node.Name) Then
                                     Dim cnv As Type = CType(orderTypes(node.Name), Type)

@@ -74,7 +74,6 @@ Public Class SELROBEXPositions
                 Dim contractID As String = Convert.ToString(Strings.GetValue(0))
                 Dim ValueType As String = Convert.ToString(Strings.GetValue(1))
                 Dim Account As String = Convert.ToString(Strings.GetValue(2))
-                Dim strVals() As String = Nothing
 
                 ' Any empty argument falls through and returns Nothing without registering a
                 ' topic.
@@ -96,21 +95,21 @@ Public Class SELROBEXPositions
                         End If
                         If position.ValueTypeValid(ValueType) Then
                             position.AddElement(ValueType, TopicID)
-                            Return CType(position.GetLastValue(ValueType), Object)
+                            Return position.GetLastValue(ValueType)
                         Else
                             Return "Error: Unrecognized value requested " & ValueType
                         End If
                     Else
                         ' The account must be one that the server listed at start.
-                        Return CType("Error: Account not found: " & Account, Object)
+                        Return "Error: Account not found: " & Account
                     End If
                 End If
             Else
-                Return CType("Error in Formula! only three parameters are allowed e.g. contract, Info type, account", Object)
+                Return "Error in Formula! only three parameters are allowed e.g. contract, Info type, account"
             End If
         Catch exp As Exception
             ' The exception detail reaches neither the cell nor the log.
-            Return CType("ERROR IN RTD Subscription", Object)
+            Return "ERROR IN RTD Subscription"
         End Try
 
     End Function
@@ -168,16 +167,14 @@ Public Class SELROBEXPositions
     End Sub
 
     Public Function Heartbeat() As Integer Implements Excel.IRtdServer.Heartbeat
-        Dim heartbeatID As Integer = 1
-        Return heartbeatID
+        Return 1
     End Function
 
     Public Function RefreshData(ByRef TopicCount As Integer) As System.Array Implements Excel.IRtdServer.RefreshData
         TopicCount = 0
         Dim result(,) As Object = Nothing
         Dim countChanged As Integer = 0
-        Dim cols As Integer = 0
-        Dim I, J, K As Integer
+        Dim I, J As Integer
         Try
             Dim accountCount As Integer = accountCollection.Count
             Dim positions As SortedList

@@ -319,7 +319,6 @@ Public Class SELROBEXPrices
 
     Public Function ConnectData(ByVal TopicID As Integer, ByRef Strings As Array, ByRef GetNewValues As Boolean) As Object Implements Excel.IRtdServer.ConnectData
 
-        Dim rtdValue As Object
         Dim ticker As String
         Dim valuetype As String
 
@@ -349,8 +348,7 @@ Public Class SELROBEXPrices
                             ' IF ITS NOT ALREADY THERE REQUEST A NEW SUBSCRIPTION
                             rtdSubscription.AddElement(valuetype, TopicID)
                             ' Returns Nothing until a price for this value type has arrived.
-                            rtdValue = rtdSubscription.GetLastValue(valuetype)
-                            Return rtdValue
+                            Return rtdSubscription.GetLastValue(valuetype)
                         Else
                             Return "Error: Unrecognized value requested " + valuetype
                         End If
@@ -416,7 +414,6 @@ Public Class SELROBEXPrices
         Dim j As Integer = 0
         Dim rtd As Subscription
 
-        Dim total As Integer
         Try
             index = m_colRTDData.Count
             ' get total changes

@@ -164,7 +164,7 @@ Public Class Connect
                         ' Combo box ListIndex is 1-based, so 1 selects the first account.
                         FillsReport.ListIndex = 1
                     Else
-                        MsgBox("No account information found" & Chr(13) & "Please logoff and login again to RalsaLor")
+                        MsgBox("No account information found" & vbCr & "Please logoff and login again to RalsaLor")
                     End If
                     ordersEnabled.Visible = True
                     updateOrdersStatus(RalsaLorInterface.ordersEnabled)
@@ -209,7 +209,7 @@ Public Class Connect
                     ' The box appears once; the flag is re-armed in statusButton_Click only while
                     ' a connection is up.
                     If ShowWebServerDownMsg Then
-                        MsgBox("Connection to RalsaLor is Down." + Chr(&HD) + "Please make sure the RalsaLor Web Server is running" + Chr(&HD) + "and then click the RalsaLor toolbar button to reconnect...", MsgBoxStyle.SystemModal)
+                        MsgBox("Connection to RalsaLor is Down." + vbCr + "Please make sure the RalsaLor Web Server is running" + vbCr + "and then click the RalsaLor toolbar button to reconnect...", MsgBoxStyle.SystemModal)
                         ShowWebServerDownMsg = False
                     End If
                 End If
@@ -406,9 +406,7 @@ Public Class Connect
     ''' </summary>
     Private Sub updateOrdersEnabled(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef CancelDefault As Boolean) Handles ordersEnabled.Click
         If RalsaLorConnection IsNot Nothing Then
-            Dim orderStatus As Boolean
-            orderStatus = RalsaLorInterface.ordersEnabled
-            RalsaLorInterface.ordersEnabled = Not orderStatus
+            RalsaLorInterface.ordersEnabled = Not RalsaLorInterface.ordersEnabled
         End If
     End Sub
     Private Sub updateOrdersStatus(ByVal status As Boolean)
@@ -416,9 +414,8 @@ Public Class Connect
             ordersEnabled.TooltipText = "Orders Enabled"
             ordersEnabled.FaceId = 264
         Else
-            Static id As Integer = 225
             ordersEnabled.TooltipText = "Orders Disabled "
-            ordersEnabled.FaceId = id
+            ordersEnabled.FaceId = 225
         End If
     End Sub
     Private Sub orderEnabledStateChanged(ByVal sender As System.Object, ByVal e As OrderEnabledEventArgs)
@@ -454,9 +451,9 @@ Public Class Connect
         Dim noAccounts() As String = {"No Accounts Found"}
         getAccounts = noAccounts
         If RalsaLorConnected() Then
-            Return CType(RalsaLorConnection.getAccounts(), String())
+            Return RalsaLorConnection.getAccounts()
         End If
-        Return CType(getAccounts, String())
+        Return getAccounts
     End Function
 
 End Class

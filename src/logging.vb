@@ -93,11 +93,8 @@ Public Class logging
                 If udfinfo.Exists Then
                     ' UDF exists, attempt to open it for Read/Write
                     Try
-                        Dim FileMode As System.IO.FileMode = IO.FileMode.Open
-                        Dim FileAccess As System.IO.FileAccess = IO.FileAccess.ReadWrite
                         ' Other programs may read the log while it is open, but not write to it.
-                        Dim fileShare As System.IO.FileShare = IO.FileShare.Read
-                        Me.myStream = udfinfo.Open(FileMode, FileAccess, fileShare)
+                        Me.myStream = udfinfo.Open(IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.Read)
                         ' Seek to the end so new lines follow the existing ones instead of
                         ' overwriting them.
                         Me.myStream.Seek(0, IO.SeekOrigin.End)
@@ -126,10 +123,7 @@ Public Class logging
                         Try
                             ' UDF exists but is not writable, try read only
                             udfinfo = New System.IO.FileInfo(FileNameToWatch)
-                            Dim FileMode As System.IO.FileMode = IO.FileMode.Open
-                            Dim FileAccess As System.IO.FileAccess = IO.FileAccess.Read
-                            Dim fileShare As System.IO.FileShare = IO.FileShare.Read
-                            Me.myStream = udfinfo.Open(FileMode, FileAccess, fileShare)
+                            Me.myStream = udfinfo.Open(IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
                             UDFExists = True
                         Catch ex1 As System.UnauthorizedAccessException
                             SaveDataFileFlag = False
@@ -159,10 +153,7 @@ Public Class logging
                     Try
                         ' CreateNew throws IOException if the file exists by now. myStream is then
                         ' left as it was, and OpenFile returns False.
-                        Dim FileMode As System.IO.FileMode = IO.FileMode.CreateNew
-                        Dim FileAccess As System.IO.FileAccess = IO.FileAccess.ReadWrite
-                        Dim fileShare As System.IO.FileShare = IO.FileShare.Read
-                        Me.myStream = New System.IO.FileStream(FileNameToWatch, FileMode, FileAccess, fileShare)
+                        Me.myStream = New System.IO.FileStream(FileNameToWatch, IO.FileMode.CreateNew, IO.FileAccess.ReadWrite, IO.FileShare.Read)
                         NewFlag = False
                         SaveDataFileFlag = True
                         UDFExists = False

@@ -75,7 +75,7 @@ Public Class OrderBook
 
         Try
             SELROBEX_submitOrderWithId = "Error Submitting Order"
-            ' 9 what we need is tradable, account, BuySell, Quantity, Price, Price2, OrderType, OpenClose, Active, GTD, reference
+            ' what we need is tradable, account, BuySell, Quantity, Price, Price2, OrderType, OpenClose, Active, GTD, reference
             If RalsaLorConnected() Then
                 If ordersEnabled Then
                     If tempId <> "" Then
@@ -133,7 +133,6 @@ Public Class OrderBook
                                     lastId = tempId
                                     Exit Function
                                 ElseIf replyDoc.DocumentElement.Name = "errorMessageReply" Then
-                                    Dim errstr As String = replyDoc.OuterXml
                                     Dim msg As Xml.XmlNode = replyDoc.FirstChild.SelectSingleNode("message")
                                     If Not msg Is Nothing Then
                                         SELROBEX_submitOrderWithId = "Error submit: message=" & msg.InnerText
@@ -187,7 +186,6 @@ Public Class OrderBook
                 If worked AndAlso (replyDoc.DocumentElement.Name = "orderCancelReply" And replyDoc.FirstChild.InnerText = "true") Then
                     SELROBEX_cancelOrder = "Cancel request submitted"
                 ElseIf replyDoc.DocumentElement.Name = "errorMessageReply" Then
-                    Dim errstr As String = replyDoc.OuterXml
                     Dim msg As Xml.XmlNode = replyDoc.FirstChild.SelectSingleNode("message")
                     If Not msg Is Nothing Then
                         SELROBEX_cancelOrder = "Error Cancel: message=" & msg.InnerText & " for order: " & orderID
@@ -237,7 +235,6 @@ Public Class OrderBook
                     If worked AndAlso (replyDoc.DocumentElement.Name = "orderAmendReply" And replyDoc.FirstChild.InnerText = "true") Then
                         SELROBEX_amendOrder = "amend requested"
                     ElseIf replyDoc.DocumentElement.Name = "errorMessageReply" Then
-                        Dim errstr As String = replyDoc.OuterXml
                         Dim msg As Xml.XmlNode = replyDoc.FirstChild.SelectSingleNode("message")
                         If Not msg Is Nothing Then
                             SELROBEX_amendOrder = "Error Amend: message=" & msg.InnerText & " for order: " & orderID
@@ -313,7 +310,7 @@ Public Class OrderBook
             End If
             rq = rq & "</fillReportQuery>"
             Dim rqDoc As New Xml.XmlDocument
-            Dim worked As Boolean = sendQuery(rq, rqDoc)
+            sendQuery(rq, rqDoc)
             Dim sw As System.IO.TextWriter = New System.IO.StringWriter
             rqDoc.Save(sw)
             ' The reply document is returned as XML text, not parsed into fields.

@@ -257,7 +257,6 @@ Public Class RalsaLorInterface
                     'Process the response document
                     Dim respXmlDoc As New Xml.XmlDocument
                     Dim node As Xml.XmlNode
-                    Dim s2 As String = httpRequest.responseText
                     respXmlDoc.LoadXml(httpRequest.responseText)
                     'check for errors 
                     node = respXmlDoc.DocumentElement.ChildNodes.Item(0)
@@ -331,15 +330,13 @@ Public Class RalsaLorInterface
         getKey = Nothing
         ' Retrieves a key setting from the registry
         Dim theKey As Microsoft.Win32.RegistryKey
-        Dim theError As String
         Try
             theKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(s, False)
             If Not theKey Is Nothing Then
                 getKey = theKey.GetValue(akey, 0)
                 theKey.Close()
             End If
-        Catch ex As Exception
-            theError = ex.Message
+        Catch
         End Try
     End Function
 
@@ -609,7 +606,6 @@ Public Class RalsaLorInterface
                 Dim httpRequest As Object = CreateObject("Microsoft.XMLHTTP", "")
                 httpRequest.open("GET", urlServlet + "?xmlmessage=" + OptionsString, False)
                 httpRequest.send()
-                Dim ResponseString As String = httpRequest.responseText
                 xmlDoc.LoadXml(httpRequest.responseText)
                 If xmlDoc.DocumentElement.Name = "errorMessageReply" Then
                     sendQuery = False
